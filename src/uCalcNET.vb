@@ -9,6 +9,8 @@ Public Module uCalcNET
     Public Delegate Function ucCallbackRef(ByRef val As Double, ByVal vals As Integer) As Double
     Public Declare Function uCalcB Lib "ucalc.dll" Alias "uCalc" (ByVal ucCommand As Integer, ByVal ucTextItem As Integer, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, _
                 ByVal ucReturnPtr As Integer, ByVal ucLastArg As Integer) As Integer
+    Public Declare Function uCalcD Lib "ucalc.dll" (ByVal ucCommand As Integer, ByVal ucTextItem As Integer, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, _
+                ByVal ucReturnPtr As Integer, ByVal ucLastArg As Integer) As Double
 
     ''' <summary>
     ''' Text goes in by reference. uCalc__ reaches the same entry point with an integer in that
@@ -22,7 +24,7 @@ Public Module uCalcNET
     End Function
 
     <DllImport("ucalc.dll")> _
-    Private Function uCalcA(ByVal ucCommand As Integer, ByVal ucTextItem As Integer, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, _
+    Private Function uCalcA(ByVal ucCommand As Integer, ByVal ucTextItem As String, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, _
                 ByVal ucReturnPtr As Integer, ByVal ucLastArg As Integer) As String
     End Function
 
@@ -60,11 +62,11 @@ Public Module uCalcNET
     End Function
 
     Public Function ucEvaluate(ByVal Arg As Integer) As Double
-        Return uCalcB(10, 0, Arg, 0, 0, 0)
+        Return uCalcD(10, 0, Arg, 0, 0, 0)
     End Function
 
     Public Function ucResult(ByVal Arg As Integer) As Double
-        Return uCalcB(10, 0, Arg, 0, 0, 0)
+        Return uCalcD(10, 0, Arg, 0, 0, 0)
     End Function
 
 
