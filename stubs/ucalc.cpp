@@ -126,8 +126,8 @@ static int define(std::string t, ucCallback cb) {
       size_t o = head.find('(');
       name = trim(head.substr(0, o));
       for (size_t i = o + 1, j; i < head.size(); i = j + 1) {
-        j = head.find_first_of(",)", i);
-        if (!trim(head.substr(i, j - i)).empty()) d->params.push_back(trim(head.substr(i, j - i)));
+        std::string v = trim(head.substr(i, (j = head.find_first_of(",)", i)) - i));
+        if (!v.empty()) d->params.push_back(v);
       }
       p->DefineFunUserData(name, fun, d);
     } else {
@@ -139,10 +139,11 @@ static int define(std::string t, ucCallback cb) {
       for (auto& x : w)
         if (x[0] == '{') d->params.push_back(x.substr(1, x.size() - 2)); else name = x;
       if (ops.size() == 8) throw mu::ParserError("No operator slot left");
+      size_t slot = ops.size();
       ops.push_back(d);
-      if (w.size() == 3) p->DefineOprt(name, bins[ops.size() - 1], prec);
-      else if (w[0][0] == '{') p->DefinePostfixOprt(name, uns[ops.size() - 1]);
-      else p->DefineInfixOprt(name, uns[ops.size() - 1]);
+      if (w.size() == 3) p->DefineOprt(name, bins[slot], prec);
+      else if (w[0][0] == '{') p->DefinePostfixOprt(name, uns[slot]);
+      else p->DefineInfixOprt(name, uns[slot]);
     }
   } catch (mu::ParserError& x) { fail(x); return 0; }
   items[++last] = name;
