@@ -115,12 +115,11 @@ static int define(std::string t, ucCallback cb) {
   intptr_t addr = at == std::string::npos ? 0 : atoll(t.c_str() + at + 4);
   if (addr) t.erase(at);
   size_t b = t.rfind('}'), e = t.find('=', b == std::string::npos ? 0 : b);
-  Def* d = new Def{{}, e == std::string::npos ? "" : trim(t.substr(e + 1)), cb ? cb : (ucCallback)addr};
+  Def* d = new Def{{}, e == std::string::npos ? "" : trim(t.substr(e + 1)), kind == "Var" ? nullptr : cb ? cb : (ucCallback)addr};
   std::string head = trim(t.substr(0, e));
   try {
     if (kind == "Var") {
       name = head;
-      d->cb = nullptr;
       p->DefineVar(name, addr ? (double*)addr : &(vals[name] = d->body.empty() ? 0 : run(d, nullptr, 0)));
     } else if (kind == "Func") {
       size_t o = head.find('(');
