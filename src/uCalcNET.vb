@@ -17,10 +17,10 @@ Public Module uCalcNET
     ''' slot, for calls that pass no text.
     ''' </summary>
     <DllImport("ucalc.dll")> _
-    Public Function uCalc_(ByVal a As Integer, ByRef b As String, ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByVal f As Integer) As Integer
+    Public Function uCalc_(ByVal ucCommand As Integer, ByRef ucTextItem As String, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, ByVal ucReturnPtr As Integer, ByVal ucLastArg As Integer) As Integer
     End Function
     <DllImport("ucalc.dll", EntryPoint:="uCalc")> _
-    Public Function uCalc__(ByVal a As Integer, ByVal b As Integer, ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByVal f As Integer) As Integer
+    Public Function uCalc__(ByVal ucCommand As Integer, ByVal ucTextItem As Integer, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, ByVal ucReturnPtr As Integer, ByVal ucLastArg As Integer) As Integer
     End Function
 
     <DllImport("ucalc.dll")> _
