@@ -123,7 +123,7 @@ Public Class uCalcClass
 
     Public Function ucEvaluateStr(ByVal Item As Integer) As String
         ' The native return value is read as the address of the result text.
-        Return ucStrReturn((uCalcB(10, 0, Item, 0, 0, 0)))
+        Return ucStrReturn(uCalcB(10, 0, Item, 0, 0, 0))
     End Function
 
     Public Function ucExpand(ByVal Expr As String) As String
@@ -153,11 +153,11 @@ Public Class uCalcClass
     End Function
 
     Public Function ucGetExpr() As String
-        Return ucStrReturn((uCalcB(60, 0, 0, 0, 0, t)))
+        Return ucStrReturn(uCalcB(60, 0, 0, 0, 0, t))
     End Function
 
     Public Function ucGetSymbol() As String
-        Return ucStrReturn((uCalcB(62, 0, 0, 0, 0, t)))
+        Return ucStrReturn(uCalcB(62, 0, 0, 0, 0, t))
     End Function
 
     Public Function ucGetItemHandle(ByVal SymbolName As String, ByVal ucProperties As Integer) As Integer
