@@ -50,9 +50,8 @@ Public Module uCalcNET
     Public Function uCalcStr(ByVal ucCommand As Integer, ByVal ucTextItem As String, ByVal ucMiscArg1 As Integer, ByVal ucMiscArg2 As Integer, _
                 ByVal ucReturnPtr As Integer, ByVal ucLastArg As Integer) As String
         If ucIsInitialized = 0 Then ucInitialize()
-        Dim strRet As String = uCalcA(ucCommand, ucTextItem, ucMiscArg1, ucMiscArg2, _
+        Return uCalcA(ucCommand, ucTextItem, ucMiscArg1, ucMiscArg2, _
                             ucReturnPtr, ucLastArg)
-        Return strRet
     End Function
 
     Public Function ucStrReturn(ByVal ucReturnPtr As Integer) As String
